@@ -64,8 +64,8 @@ Public Class Connect
             ' This branch runs unless the registry value is exactly "0". A missing key, a missing
             ' value or any other text keeps the button. The Bitmap constructor throws if the png
             ' is not next to the add-in assembly.
-            Dim ArchiveBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinArchive.png")
-            Dim ArchiveMaskBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinArchiveMask.png")
+            Dim ArchiveBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinArchive.png"))
+            Dim ArchiveMaskBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinArchiveMask.png"))
             ' The fifth argument (Temporary = True) keeps the button from being saved with the
             ' toolbar, so it is created again on every connection.
             objObsalinArchiveBtn = objObsalinBar.Controls.Add(1, 1, , , True)
@@ -90,8 +90,8 @@ Public Class Connect
         Dim IsVisibleAutotransferBtn As String = CStr(Registry.GetValue("HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros", "IsVisibleAutotransferBtn", ""))
         ' Button autotransfer
         If IsVisibleAutotransferBtn <> "0" Then
-            Dim AutoArchiveBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinAutoArchive.png")
-            Dim AutoArchiveMaskBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinAutoArchiveMask.png")
+            Dim AutoArchiveBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinAutoArchive.png"))
+            Dim AutoArchiveMaskBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinAutoArchiveMask.png"))
             objObsalinAutoTransferBtn = objObsalinBar.Controls.Add(1, 1, , , True)
             With objObsalinAutoTransferBtn
                 .Enabled = True
@@ -108,8 +108,8 @@ Public Class Connect
 
         ' Button config
         If IsVisibleConfigBtn <> "0" Then
-            Dim ConfigBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinConfig.png")
-            Dim ConfigMaskBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinConfigMask.png")
+            Dim ConfigBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinConfig.png"))
+            Dim ConfigMaskBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinConfigMask.png"))
             objObsalinConfigBtn = objObsalinBar.Controls.Add(1, 1, , , True)
             With objObsalinConfigBtn
                 .Enabled = True
@@ -309,20 +309,20 @@ Public Class Connect
     Function GetImage(ByVal Control As Microsoft.Office.Core.IRibbonControl) As stdole.IPictureDisp
         Select Case Control.Id
             Case "ButtonPostbox"
-                Dim PostboxBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinMailbox.png")
+                Dim PostboxBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinMailbox.png"))
                 Return PictureDispConverter.ToIPictureDisp(CType(PostboxBtnPicture, System.Drawing.Image))
             Case "ButtonSearch"
-                Dim SearchBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinSearch.png")
+                Dim SearchBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinSearch.png"))
                 Return PictureDispConverter.ToIPictureDisp(CType(SearchBtnPicture, System.Drawing.Image))
             Case "ButtonCfg"
-                Dim ConfigBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinConfig.png")
+                Dim ConfigBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinConfig.png"))
                 Return PictureDispConverter.ToIPictureDisp(CType(ConfigBtnPicture, System.Drawing.Image))
             Case "ButtonTransfer"
-                Dim ArchiveBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinArchive.png")
+                Dim ArchiveBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinArchive.png"))
                 Return PictureDispConverter.ToIPictureDisp(CType(ArchiveBtnPicture, System.Drawing.Image))
             ' Handles ButtonAutoTransfer and any id that is not listed above.
             Case Else
-                Dim AutoArchiveBtnPicture As New Bitmap(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\ObsalinAutoArchive.png")
+                Dim AutoArchiveBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinAutoArchive.png"))
                 Return PictureDispConverter.ToIPictureDisp(CType(AutoArchiveBtnPicture, System.Drawing.Image))
         End Select
 
@@ -346,18 +346,6 @@ Public Class Connect
 
 
 #End Region
-
-    ''' <summary>
-    ''' This is the ANSI export. The ini text is read as ANSI characters.
-    ''' </summary>
-    Private Declare Function OBSALINGetPrivateProfileString Lib "kernel32" _
-Alias "GetPrivateProfileStringA" _
-                           (ByVal lpIniSectionName As String, _
-                            ByVal lpIniKeyName As String, _
-                            ByVal lpIniDefault As String, _
-                            ByVal lpIniReturnedString As String, _
-                            ByVal nSize As Int32, _
-                            ByVal lpIniFileName As String) As Integer
 
     Private Declare Auto Function GetPrivateProfileString Lib "kernel32" _
     Alias "GetPrivateProfileString" _
@@ -416,11 +404,11 @@ Alias "GetPrivateProfileStringA" _
         lBufferSize = Len(sBuffer)
         ' The default is "" on purpose: a return of 0 then means the key is missing or empty, and
         ' sDefault is used instead.
-        lCharsRead = OBSALINGetPrivateProfileString(IniSection, IniKey, "", sBuffer, lBufferSize, IniFile)
+        lCharsRead = Kernel32.GetPrivateProfileStringA(IniSection, IniKey, "", sBuffer, lBufferSize, IniFile)
         If lCharsRead > 0 Then
             ' The API ends the text with a NUL inside the 1024-space buffer, so the result is cut
             ' there and trimmed.
-            sTempString = Trim$(Left$(sBuffer, InStr(sBuffer, Chr$(0)) - 1))
+            sTempString = Trim$(Left$(sBuffer, InStr(sBuffer, Chr(0)) - 1))
             OBSALINGetIniEntry = Replace$(sTempString, "\n", vbCrLf)
         Else
             OBSALINGetIniEntry = Replace$(sDefault, "\n", vbCrLf)
@@ -436,9 +424,9 @@ Alias "GetPrivateProfileStringA" _
 
         sBuffer = Space$(1024)
         lBufferSize = Len(sBuffer)
-        lCharsRead = OBSALINGetPrivateProfileString(IniSection, IniKey, "", sBuffer, lBufferSize, IniFile)
+        lCharsRead = Kernel32.GetPrivateProfileStringA(IniSection, IniKey, "", sBuffer, lBufferSize, IniFile)
         If lCharsRead > 0 Then
-            sTempString = Trim$(Left$(sBuffer, InStr(sBuffer, Chr$(0)) - 1))
+            sTempString = Trim$(Left$(sBuffer, InStr(sBuffer, Chr(0)) - 1))
             sRet = Replace$(sTempString, "\n", vbCrLf)
         Else
             sRet = Replace$(sDefault, "\n", vbCrLf)

@@ -15,6 +15,9 @@ Public Class Outladdin
     Private sErrorArchiveTransfer, sErrorIntrayTransfer, sErrorSetIndexFieldInIntray, sErrorSetNameInIntray, sErrorSetDateInIntray, _
             sFolderIn, sFolderOut, sUnKnown, OL_ObsalinPostboxTransfer, _
             sCfg_Format, sCfg_Prefix As String
+    Private OL_ObsalinArchiveTransfer, OL_TransferMsg, AutoSendDlgCanceled, OL_SaveEmail, sTooMuchSelected, sOL_NoCdoInstalled, _
+            OL_ObsalinSearch, AutomaticTransfer, sSelectedEntries As String
+    Private bDebugMode As Boolean
     ''' <summary>
     ''' Filled by ReadConfig from the client's rrc_value and kept until the next successful read.
     ''' </summary>
@@ -76,7 +79,6 @@ Public Class Outladdin
     End Structure
 
     Private Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVERSIONINFO) As Integer
-    Private Declare Function GetTempPathA Lib "kernel32" (ByVal intBuf As Integer, ByVal TempPath As String) As Integer
     Private Declare Function ShellExecute Lib "Shell32.dll" Alias "ShellExecuteA" (ByVal hWnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
     Private Declare Sub GetLocalTime Lib "kernel32.dll" (ByRef lpSystemTime As SYSTEMTIME)
     Private Declare Function GetLastError Lib "kernel32.dll" () As Integer
@@ -87,7 +89,6 @@ Public Class Outladdin
     Private Declare Function GetSystemParametersInfoA Lib "user32" Alias "SystemParametersInfoA" (ByVal UiAction As Integer, ByVal UiParam As Integer, ByRef pvParam As Integer, ByVal flag As Integer) As Boolean
     Public Declare Function GetProfileString Lib "kernel32" Alias "GetProfileStringA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer) As Integer
     Private Declare Function GetPrivateProfileStringA Lib "kernel32" (ByVal lpIniSectionName As String, ByVal lpIniKeyName As String, ByVal lpIniDefault As String, ByVal lpIniReturnedString As String, ByVal nSize As Integer, ByVal lpIniFileName As String) As Integer
-    Private Declare Function OBSALINGetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpIniSectionName As String, ByVal lpIniKeyName As String, ByVal lpIniDefault As String, ByVal lpIniReturnedString As String, ByVal nSize As Integer, ByVal lpIniFileName As String) As Integer
     Private Declare Function CreateFile Lib "kernel32" Alias "CreateFileA" (ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal lpSecurityAttributes As Integer, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As Integer) As Integer
     Private Declare Function FlushFileBuffers Lib "kernel32" (ByVal hFile As Integer) As Integer
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
@@ -101,8 +102,8 @@ Public Class Outladdin
     End Sub
 
     ''' <summary>
-    ''' Removes the OBSALIN control from the Standard bar. If other explorers are still open,
-    ''' objExpl moves to the active one. The log file is closed last, after the final debug lines.
+    ''' The buttons were added as temporary controls, so Outlook drops them itself. If other
+    ''' explorers are still open, objExpl moves to the active one. The log file is closed last, after the final debug lines.
     ''' </summary>
     Sub uninit(ByVal app As Microsoft.Office.Interop.Outlook.Application)
 
@@ -113,9 +114,6 @@ Public Class Outladdin
         Dim minilog As Long 
 
         If bDebugMode Then dfile.WriteLine("In function UnInitHandler") 
-
-        ' OBSALIN-Menue aus Outlook entfernen
-        objExpl.CommandBars.Item("Standard").Controls.Item("OBSALIN").Delete()
 
         ' Wenn es noch ein geöffnetes Outlook gibt, neues ActiveExplorer definieren
         ' ansonsten closevariablen
@@ -244,7 +242,7 @@ End Sub
         Dim erg As String 
         Dim pos As Integer
 
-        If OBSALINGetPrivateProfileString(IniSection, IniKey, "", ze, Len(ze), IniFile) > 0 Then
+        If Kernel32.GetPrivateProfileStringA(IniSection, IniKey, "", ze, Len(ze), IniFile) > 0 Then
             erg = Trim(Left(ze, InStr(ze, Chr(0)) - 1))
         Else
             erg = sDefault
@@ -269,7 +267,7 @@ End Sub
         Dim temp As String 
         Dim pos, pos2 As Integer
 
-        If OBSALINGetPrivateProfileString(IniSection, IniKey, "", ze, Len(ze), IniFile) > 0 Then
+        If Kernel32.GetPrivateProfileStringA(IniSection, IniKey, "", ze, Len(ze), IniFile) > 0 Then
             temp = Trim(Left(ze, InStr(ze, Chr(0)) - 1))
         Else
             temp = sDefault
@@ -815,7 +813,7 @@ Weiter:
 
         Dim selektion, Buffer As String
         Dim i, wartedialog As Integer 
-        Dim StartPos1, StartPos2 As Long
+        Dim StartPos1, StartPos2 As Integer
         Dim counter As Integer 
         Dim DEBUGSTR As String
         Dim IniFile As String
