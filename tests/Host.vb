@@ -1,0 +1,109 @@
+Imports Microsoft.Win32
+Imports System.Threading
+Imports System.Windows.Forms
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+''' <summary>
+''' The base of every test: Outlook's part (loading the add-in as Outlook does) and the registry
+''' kept as the test found it. The trees under HKCU\Software\JavaSoft and
+''' HKCU\Software\OBSALIN Digital are put back after each test.
+''' </summary>
+Public MustInherit Class AddinTest
+    Implements IDisposable
+
+    Public Const ClientKey As String = "HKEY_CURRENT_USER\Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise"
+    Public Const MacrosKey As String = "HKEY_CURRENT_USER\Software\OBSALIN Digital\Macros"
+    Private Shared ReadOnly Roots As String() = {"Software\JavaSoft", "Software\OBSALIN Digital"}
+
+    Private ReadOnly saved As New Dictionary(Of String, Dictionary(Of String, Object))
+
+    Protected Sub New()
+        For Each root In Roots
+            Save(Registry.CurrentUser.OpenSubKey(root), root)
+        Next
+    End Sub
+
+    Private Sub Save(ByVal key As RegistryKey, ByVal path As String)
+        If key Is Nothing Then Return
+        saved(path) = key.GetValueNames().ToDictionary(Function(n) n, Function(n) key.GetValue(n))
+        For Each subKey In key.GetSubKeyNames()
+            Save(key.OpenSubKey(subKey), path & "\" & subKey)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each root In Roots
+            Registry.CurrentUser.DeleteSubKeyTree(root, False)
+        Next
+        For Each entry In saved
+            Using key = Registry.CurrentUser.CreateSubKey(entry.Key)
+                For Each value In entry.Value
+                    key.SetValue(value.Key, value.Value)
+                Next
+            End Using
+        Next
+    End Sub
+
+    ''' <summary>Sets a registry value, or deletes it when value is Nothing.</summary>
+    Protected Shared Sub SetRegistry(ByVal keyName As String, ByVal name As String, ByVal value As String)
+        If value IsNot Nothing Then
+            Registry.SetValue(keyName, name, value)
+        Else
+            Using key = Registry.CurrentUser.OpenSubKey(keyName.Substring("HKEY_CURRENT_USER\".Length), True)
+                If key IsNot Nothing Then key.DeleteValue(name, False)
+            End Using
+        End If
+    End Sub
+
+    ''' <summary>Loads the add-in into app as Outlook does.</summary>
+    Protected Shared Function Connect(ByVal app As Outlook.Application) As Object
+        Dim addin As Object = CreateObject("VelsaRex.Connect")
+        addin.OnConnection(app, Extensibility.ext_ConnectMode.ext_cm_Startup, Nothing, New Object() {})
+        Return addin
+    End Function
+End Class
+
+''' <summary>
+''' Answers each message box that the code under test shows, with the next of the answers given
+''' (then OK), and keeps what each one said.
+''' </summary>
+Public Class MessageBoxes
+    Implements IDisposable
+
+    Public ReadOnly Shown As New List(Of String)
+    Private ReadOnly answers As Queue(Of DialogResult)
+    Private ReadOnly watcher As Thread
+    Private running As Boolean = True
+
+    Public Sub New(ByVal ParamArray answers As DialogResult())
+        Me.answers = New Queue(Of DialogResult)(answers)
+        watcher = New Thread(AddressOf Answer) With {.IsBackground = True}
+        watcher.Start()
+    End Sub
+
+    Private Sub Answer()
+        Dim seen As New HashSet(Of Form)
+        While running
+            Thread.Sleep(50)
+            Dim boxes As List(Of Form)
+            Try
+                boxes = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible).ToList()
+            Catch ex As InvalidOperationException
+                Continue While ' the forms changed while they were read
+            End Try
+            For Each box In boxes
+                If Not seen.Add(box) Then Continue For
+                ' Mono keeps the message box's text in a private field.
+                Dim text = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)
+                Dim result = If(answers.Count > 0, answers.Dequeue(), DialogResult.OK)
+                Shown.Add(CStr(text))
+                box.BeginInvoke(Sub() box.DialogResult = result)
+            Next
+        End While
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        running = False
+        watcher.Join()
+    End Sub
+End Class

@@ -1,0 +1,42 @@
+Imports System.Drawing
+Imports Xunit
+Imports Microsoft.Office.Core
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+Public Class LoadingTests
+    Inherits AddinTest
+
+    Private Shared Function Buttons(ByVal app As Outlook.Application) As List(Of CommandBarButton)
+        Return app.ActiveExplorer().CommandBars("Standard").Controls.Cast(Of CommandBarButton)().ToList()
+    End Function
+
+    <Fact>
+    Public Sub LoadingPutsTheButtonsOnTheStandardBarWithTooltipsInTheClientsLanguage()
+        SetRegistry(ClientKey, "language", "de")
+        For Each name In {"IsVisibleArchiveBtn", "IsVisibleAutotransferBtn", "IsVisibleConfigBtn"}
+            SetRegistry(MacrosKey, name, Nothing)
+        Next
+        Dim app As New Outlook.Application()
+        Connect(app)
+
+        Dim all = Buttons(app)
+        ' German texts come from language.ini; its [GERMAN] section has no OL_ObsalinConfig.
+        Assert.Equal({"OBSALIN Archivtransfer", "Automatisierte Archivablage", "Configuration"}, all.Select(Function(b) b.TooltipText))
+        Assert.Equal({True, False, False}, all.Select(Function(b) b.BeginGroup))
+        Assert.All(all, Sub(b) Assert.Equal(New Size(16, 16), Image.FromHbitmap(b.Picture.Handle).Size))
+
+        SetRegistry(MacrosKey, "IsVisibleAutotransferBtn", "0")
+        SetRegistry(MacrosKey, "IsVisibleConfigBtn", "1")
+        Dim other As New Outlook.Application()
+        Connect(other)
+        Assert.Equal({"OBSALIN Archivtransfer", "Configuration"}, Buttons(other).Select(Function(b) b.TooltipText))
+    End Sub
+
+    <Fact>
+    Public Sub UnloadingFinishes()
+        Dim app As New Outlook.Application()
+        Dim addin = Connect(app)
+        addin.OnBeginShutdown(New Object() {})
+        addin.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, New Object() {})
+    End Sub
+End Class
