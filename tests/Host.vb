@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Microsoft.Win32
 Imports System.Threading
 Imports System.Windows.Forms
@@ -16,6 +17,8 @@ Public MustInherit Class AddinTest
     Private Shared ReadOnly Roots As String() = {"Software\JavaSoft", "Software\OBSALIN Digital"}
 
     Private ReadOnly saved As New Dictionary(Of String, Dictionary(Of String, Object))
+    Private client As ArchiveClient
+    Protected ReadOnly ArchiveFolder As String = Path.Combine(Path.GetTempPath(), "VelsaRexArchive" & Guid.NewGuid().ToString("N"))
 
     Protected Sub New()
         For Each root In Roots
@@ -32,6 +35,8 @@ Public MustInherit Class AddinTest
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        StopClient()
+        If Directory.Exists(ArchiveFolder) Then Directory.Delete(ArchiveFolder, True)
         For Each root In Roots
             Registry.CurrentUser.DeleteSubKeyTree(root, False)
         Next
@@ -54,6 +59,32 @@ Public MustInherit Class AddinTest
             End Using
         End If
     End Sub
+
+    ''' <summary>Starts the archive client's stand-in, filing into folder (ArchiveFolder when not given).</summary>
+    Protected Sub StartClient(ByVal configuration As String, Optional ByVal folder As String = Nothing)
+        client = New ArchiveClient(If(folder, ArchiveFolder), configuration)
+        client.Start()
+    End Sub
+
+    Protected Sub StopClient()
+        If client IsNot Nothing Then client.Stop()
+        client = Nothing
+    End Sub
+
+    ''' <summary>Waits until the client is waiting again, once the add-in is done with it.</summary>
+    Protected Shared Sub WaitForClient()
+        Dim limit = Now.AddSeconds(10)
+        While CStr(Registry.GetValue(ClientKey, "rrc_return", "")) <> "waiting"
+            If Now > limit Then Throw New TimeoutException("The client is not waiting")
+            Thread.Sleep(20)
+        End While
+    End Sub
+
+    ''' <summary>The documents in the archive, in the order they were filed.</summary>
+    Protected Function Archived() As String()
+        If Not Directory.Exists(ArchiveFolder) Then Return {}
+        Return Directory.GetFiles(ArchiveFolder).OrderBy(Function(f) CInt(Path.GetFileNameWithoutExtension(f))).Select(Function(f) File.ReadAllText(f)).ToArray()
+    End Function
 
     ''' <summary>Loads the add-in into app as Outlook does.</summary>
     Protected Shared Function Connect(ByVal app As Outlook.Application) As Object
