@@ -1,5 +1,6 @@
 ' Stand-in for Outlook's object model (Microsoft.Office.Interop.Outlook): one explorer over the
-' Inbox and Sent Items, whose mails live in memory. Outlook itself is not to be had here.
+' Inbox and Sent Items, whose mails live in memory. Outlook itself is not to be had here; its
+' window is ExplorerWindow.vb.
 Imports System.Collections.Generic
 Imports Microsoft.Office.Core
 
@@ -29,6 +30,13 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Function GetNamespace(ByVal Type As String) As [NameSpace]
             Return mapi
+        End Function
+
+        ''' <summary>Raises ItemSend; True when no handler cancelled the send.</summary>
+        Friend Function RaiseItemSend(ByVal Item As Object) As Boolean
+            Dim cancel As Boolean = False
+            RaiseEvent ItemSend(Item, cancel)
+            Return Not cancel
         End Function
     End Class
 
@@ -106,6 +114,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Event ItemAdd(ByVal Item As Object)
         Public Event ItemChange(ByVal Item As Object)
+        Public Event ItemRemove()
 
         Private ReadOnly folder As MAPIFolder
         Private ReadOnly list As New List(Of MailItem)
@@ -124,6 +133,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Friend Sub Remove(ByVal mail As MailItem)
             list.Remove(mail)
+            RaiseEvent ItemRemove()
         End Sub
 
         Friend Sub Change(ByVal mail As MailItem)
@@ -194,6 +204,13 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Sub Delete()
             folder.Items.Remove(Me)
+        End Sub
+
+        ''' <summary>Raises ItemSend; unless that is cancelled, a copy lands in Sent Items.</summary>
+        Public Sub Send()
+            If folder.Application.RaiseItemSend(Me) Then
+                folder.Application.GetNamespace("MAPI").GetDefaultFolder(OlDefaultFolders.olFolderSentMail).Items.Add(Subject, Body)
+            End If
         End Sub
     End Class
 
