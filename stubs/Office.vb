@@ -49,43 +49,31 @@ Namespace Microsoft.Office.Core
     End Class
 
     Public Class CommandBarControls
-        Implements IEnumerable(Of CommandBarControl)
+        Inherits ObjectModel.ReadOnlyCollection(Of CommandBarControl)
 
-        Private ReadOnly list As New List(Of CommandBarControl)
+        Friend Sub New()
+            MyBase.New(New List(Of CommandBarControl))
+        End Sub
 
         ''' <summary>Adds a button at the end of the bar; every control lives only in memory.</summary>
         Public Function Add(Optional ByVal Type As Object = Nothing, Optional ByVal Id As Object = Nothing, Optional ByVal Parameter As Object = Nothing, Optional ByVal Before As Object = Nothing, Optional ByVal Temporary As Object = Nothing) As CommandBarControl
             Dim control As New CommandBarButton(Me)
-            list.Add(control)
+            Items.Add(control)
             Return control
         End Function
 
         ''' <summary>Finds a control by its caption; a caption that no control has fails, as in Office.</summary>
-        Default Public ReadOnly Property Item(ByVal Index As Object) As CommandBarControl
+        Default Public Shadows ReadOnly Property Item(ByVal Index As Object) As CommandBarControl
             Get
-                Dim found As CommandBarControl = list.Find(Function(c) c.Caption = CStr(Index))
+                Dim found As CommandBarControl = Items.FirstOrDefault(Function(c) c.Caption = CStr(Index))
                 If found Is Nothing Then Throw New ArgumentException("No control has the caption " & CStr(Index))
                 Return found
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
         Friend Sub Remove(ByVal control As CommandBarControl)
-            list.Remove(control)
+            Items.Remove(control)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of CommandBarControl) Implements IEnumerable(Of CommandBarControl).GetEnumerator
-            Return list.GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return GetEnumerator()
-        End Function
     End Class
 
     Public MustInherit Class CommandBarControl

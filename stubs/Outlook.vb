@@ -110,49 +110,35 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Items
-        Implements IEnumerable(Of MailItem)
+        Inherits ObjectModel.ReadOnlyCollection(Of MailItem)
 
         Public Event ItemAdd(ByVal Item As Object)
         Public Event ItemChange(ByVal Item As Object)
         Public Event ItemRemove()
 
         Private ReadOnly folder As MAPIFolder
-        Private ReadOnly list As New List(Of MailItem)
 
         Friend Sub New(ByVal folder As MAPIFolder)
+            MyBase.New(New List(Of MailItem))
             Me.folder = folder
         End Sub
 
         ''' <summary>Puts a new mail into the folder and raises ItemAdd.</summary>
         Public Function Add(ByVal Subject As String, ByVal Body As String) As MailItem
             Dim mail As New MailItem(folder) With {.Subject = Subject, .Body = Body}
-            list.Add(mail)
+            MyBase.Items.Add(mail)
             RaiseEvent ItemAdd(mail)
             Return mail
         End Function
 
         Friend Sub Remove(ByVal mail As MailItem)
-            list.Remove(mail)
+            MyBase.Items.Remove(mail)
             RaiseEvent ItemRemove()
         End Sub
 
         Friend Sub Change(ByVal mail As MailItem)
             RaiseEvent ItemChange(mail)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of MailItem) Implements IEnumerable(Of MailItem).GetEnumerator
-            Return list.GetEnumerator()
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return GetEnumerator()
-        End Function
     End Class
 
     Public Class Selection

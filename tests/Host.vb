@@ -7,7 +7,8 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 ''' <summary>
 ''' The base of every test: Outlook's part (loading the add-in as Outlook does) and the registry
 ''' kept as the test found it. The trees under HKCU\Software\JavaSoft and
-''' HKCU\Software\OBSALIN Digital are put back after each test.
+''' HKCU\Software\OBSALIN Digital are put back after each test. Each test starts with the add-in's
+''' three buttons shown.
 ''' </summary>
 Public MustInherit Class AddinTest
     Implements IDisposable
@@ -23,6 +24,9 @@ Public MustInherit Class AddinTest
     Protected Sub New()
         For Each root In Roots
             Save(Registry.CurrentUser.OpenSubKey(root), root)
+        Next
+        For Each name In {"IsVisibleArchiveBtn", "IsVisibleAutotransferBtn", "IsVisibleConfigBtn"}
+            SetRegistry(MacrosKey, name, Nothing)
         Next
     End Sub
 

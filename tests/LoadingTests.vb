@@ -13,9 +13,6 @@ Public Class LoadingTests
     <Fact>
     Public Sub LoadingPutsTheButtonsOnTheStandardBarWithTooltipsInTheClientsLanguage()
         SetRegistry(ClientKey, "language", "de")
-        For Each name In {"IsVisibleArchiveBtn", "IsVisibleAutotransferBtn", "IsVisibleConfigBtn"}
-            SetRegistry(MacrosKey, name, Nothing)
-        Next
         Dim app As New Outlook.Application()
         Connect(app)
 

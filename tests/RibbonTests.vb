@@ -12,9 +12,6 @@ Public Class RibbonTests
     <Fact>
     Public Sub TheExplorerRibbonNamesCallbacksThatGiveLabelsPicturesAndVisibility()
         SetRegistry(ClientKey, "language", "en")
-        For Each name In {"IsVisibleArchiveBtn", "IsVisibleAutotransferBtn", "IsVisibleConfigBtn"}
-            SetRegistry(MacrosKey, name, Nothing)
-        Next
         Dim addin = Connect(New Outlook.Application())
         Assert.Equal("", addin.GetCustomUI("Microsoft.Outlook.Mail.Read"))
 
