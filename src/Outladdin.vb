@@ -103,7 +103,8 @@ Public Class Outladdin
 
     ''' <summary>
     ''' The buttons were added as temporary controls, so Outlook drops them itself. If other
-    ''' explorers are still open, objExpl moves to the active one. The log file is closed last, after the final debug lines.
+    ''' explorers are still open, objExpl moves to the active one. The log file is closed last,
+    ''' after the final debug lines.
     ''' </summary>
     Sub uninit(ByVal app As Microsoft.Office.Interop.Outlook.Application)
 
