@@ -18,14 +18,14 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Event ItemSend(ByVal Item As Object, ByRef Cancel As Boolean)
 
         Private ReadOnly mapi As New [NameSpace](Me)
-        Public ReadOnly Property Explorers As New Explorers()
+        Public ReadOnly Property Explorers As Explorers
 
         Public Sub New()
-            Explorers.List.Add(New Explorer(mapi.GetDefaultFolder(OlDefaultFolders.olFolderInbox)))
+            Explorers = New Explorers(New Explorer(mapi.GetDefaultFolder(OlDefaultFolders.olFolderInbox)))
         End Sub
 
         Public Function ActiveExplorer() As Explorer
-            Return If(Explorers.Count > 0, Explorers.List(0), Nothing)
+            Return Explorers(0)
         End Function
 
         Public Function GetNamespace(ByVal Type As String) As [NameSpace]
@@ -41,13 +41,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Explorers
-        Friend ReadOnly List As New List(Of Explorer)
+        Inherits ObjectModel.ReadOnlyCollection(Of Explorer)
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return List.Count
-            End Get
-        End Property
+        Friend Sub New(ByVal explorer As Explorer)
+            MyBase.New({explorer})
+        End Sub
     End Class
 
     Public Class Explorer
