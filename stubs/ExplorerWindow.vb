@@ -13,7 +13,7 @@ Public Class ExplorerWindow
     Private ReadOnly explorer As Explorer
     Private ReadOnly addin As Object
     Private ReadOnly mails As New ListView With {.Dock = DockStyle.Fill, .View = View.Details, .FullRowSelect = True, .HideSelection = False}
-    Private ReadOnly folders As New ListBox With {.Dock = DockStyle.Fill}
+    Private ReadOnly folders As New ListBox With {.Dock = DockStyle.Fill, .DisplayMember = "Name"}
 
     ''' <summary>ribbonXml is what the add-in's GetCustomUI gave for the explorer.</summary>
     Public Sub New(ByVal app As Microsoft.Office.Interop.Outlook.Application, ByVal addin As Object, ByVal ribbonXml As String)
@@ -32,13 +32,13 @@ Public Class ExplorerWindow
         folderPane.Controls.Add(send)
         Controls.Add(folderPane)
         For Each folder In {mapi.GetDefaultFolder(OlDefaultFolders.olFolderInbox), mapi.GetDefaultFolder(OlDefaultFolders.olFolderSentMail)}
-            folders.Items.Add(folder.Name)
+            folders.Items.Add(folder)
             Dim shown = folder
             AddHandler folder.Items.ItemAdd, Sub(item) If shown Is explorer.CurrentFolder Then AddRow(item)
             AddHandler folder.Items.ItemChange, Sub(item) mails.Items.Cast(Of ListViewItem)().Where(Function(row) row.Tag Is item).ToList().ForEach(Sub(row) row.Text = item.Subject)
             AddHandler folder.Items.ItemRemove, Sub() If shown Is explorer.CurrentFolder Then ShowFolder(shown)
         Next
-        AddHandler folders.SelectedIndexChanged, Sub() ShowFolder(If(folders.SelectedIndex = 0, mapi.GetDefaultFolder(OlDefaultFolders.olFolderInbox), mapi.GetDefaultFolder(OlDefaultFolders.olFolderSentMail)))
+        AddHandler folders.SelectedIndexChanged, Sub() ShowFolder(folders.SelectedItem)
 
         If ribbonXml <> "" Then Controls.Add(Ribbon(XDocument.Parse(ribbonXml)))
         Controls.Add(StandardBar())
