@@ -75,10 +75,14 @@ Public MustInherit Class AddinTest
         client = Nothing
     End Sub
 
+    Protected Shared Function ClientValue(ByVal name As String) As String
+        Return CStr(Registry.GetValue(ClientKey, name, ""))
+    End Function
+
     ''' <summary>Waits until the client is waiting again, once the add-in is done with it.</summary>
     Protected Shared Sub WaitForClient()
         Dim limit = Now.AddSeconds(10)
-        While CStr(Registry.GetValue(ClientKey, "rrc_return", "")) <> "waiting"
+        While ClientValue("rrc_return") <> "waiting"
             If Now > limit Then Throw New TimeoutException("The client is not waiting")
             Thread.Sleep(20)
         End While

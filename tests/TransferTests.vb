@@ -31,10 +31,6 @@ Public Class TransferTests
         Next
     End Sub
 
-    Private Shared Function ClientValue(ByVal name As String) As String
-        Return CStr(Registry.GetValue(ClientKey, name, ""))
-    End Function
-
     <Fact>
     Public Sub ArchiveFilesTheSelectedMailsAndPrefixesThemPassingOverThoseWithThePrefix()
         StartClient("0|msg|[A]|")
