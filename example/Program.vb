@@ -31,6 +31,8 @@ Module Program
         Dim custom As Array = New Object() {}
         addin.OnConnection(app, Extensibility.ext_ConnectMode.ext_cm_Startup, Nothing, custom)
         addin.OnStartupComplete(custom)
+        ' Outlook drops an error that an add-in's button or ribbon callback raises and keeps running.
+        AddHandler Windows.Forms.Application.ThreadException, Sub(sender, e) Console.Error.WriteLine(e.Exception)
         Windows.Forms.Application.Run(New ExplorerWindow(app, addin, addin.GetCustomUI("Microsoft.Outlook.Explorer")))
 
         addin.OnBeginShutdown(custom)

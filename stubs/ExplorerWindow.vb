@@ -91,6 +91,7 @@ Public Class ExplorerWindow
 
     Private Sub ShowFolder(ByVal folder As MAPIFolder)
         explorer.CurrentFolder = folder
+        explorer.ClearSelection()
         Text = explorer.Caption
         mails.Items.Clear()
         For Each mail In folder.Items
