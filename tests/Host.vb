@@ -7,8 +7,8 @@ Imports Outlook = Microsoft.Office.Interop.Outlook
 ''' <summary>
 ''' The base of every test: Outlook's part (loading the add-in as Outlook does) and the registry
 ''' kept as the test found it. The trees under HKCU\Software\JavaSoft and
-''' HKCU\Software\OBSALIN Digital are put back after each test. Each test starts with the add-in's
-''' three buttons shown.
+''' HKCU\Software\OBSALIN Digital, and the files given to KeepFile, are put back after each test.
+''' Each test starts with the add-in's three buttons shown.
 ''' </summary>
 Public MustInherit Class AddinTest
     Implements IDisposable
@@ -18,6 +18,7 @@ Public MustInherit Class AddinTest
     Private Shared ReadOnly Roots As String() = {"Software\JavaSoft", "Software\OBSALIN Digital"}
 
     Private ReadOnly saved As New Dictionary(Of String, Dictionary(Of String, Object))
+    Private ReadOnly keptFiles As New Dictionary(Of String, Byte())
     Private client As ArchiveClient
     Protected ReadOnly ArchiveFolder As String = Path.Combine(Path.GetTempPath(), "VelsaRexArchive" & Guid.NewGuid().ToString("N"))
 
@@ -41,6 +42,9 @@ Public MustInherit Class AddinTest
     Public Sub Dispose() Implements IDisposable.Dispose
         StopClient()
         If Directory.Exists(ArchiveFolder) Then Directory.Delete(ArchiveFolder, True)
+        For Each kept In keptFiles
+            If kept.Value Is Nothing Then File.Delete(kept.Key) Else File.WriteAllBytes(kept.Key, kept.Value)
+        Next
         For Each root In Roots
             Registry.CurrentUser.DeleteSubKeyTree(root, False)
         Next
@@ -62,6 +66,11 @@ Public MustInherit Class AddinTest
                 If key IsNot Nothing Then key.DeleteValue(name, False)
             End Using
         End If
+    End Sub
+
+    ''' <summary>Has the file put back as it is now after the test, or deleted if there is none.</summary>
+    Protected Sub KeepFile(ByVal path As String)
+        keptFiles(path) = If(File.Exists(path), File.ReadAllBytes(path), Nothing)
     End Sub
 
     ''' <summary>Starts the archive client's stand-in, filing into folder (ArchiveFolder when not given).</summary>

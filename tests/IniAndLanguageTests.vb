@@ -45,21 +45,16 @@ Public Class IniAndLanguageTests
     <Fact>
     Public Sub WriteLogfileReplacesItsLogAndTheMacroLanguageFallsBackToGerman()
         Dim log = Path.Combine(Path.GetTempPath(), "ObsalinWordReg.log")
-        Dim oldLog = If(File.Exists(log), File.ReadAllBytes(log), Nothing)
-        Try
-            Dim connect As New VelsaRex.Connect()
-            connect.WriteLogfile("first")
-            connect.WriteLogfile("second")
-            Assert.Equal("second" & Environment.NewLine, File.ReadAllText(log))
-        Finally
-            If oldLog Is Nothing Then File.Delete(log) Else File.WriteAllBytes(log, oldLog)
-        End Try
+        KeepFile(log)
+        Dim connect As New VelsaRex.Connect()
+        Dim outladdin As New VelsaRex.Outladdin()
+        connect.WriteLogfile("first")
+        connect.WriteLogfile("second")
+        Assert.Equal("second" & Environment.NewLine, File.ReadAllText(log))
 
         SetRegistry(MacrosKey, "Language", "FRENCH")
-        Assert.Equal("FRENCH", New VelsaRex.Connect().ObsalinGetMacroLanguage())
-        Assert.Equal("FRENCH", New VelsaRex.Outladdin().ObsalinGetMacroLanguage())
+        Assert.Equal({"FRENCH", "FRENCH"}, {connect.ObsalinGetMacroLanguage(), outladdin.ObsalinGetMacroLanguage()})
         SetRegistry(MacrosKey, "Language", Nothing)
-        Assert.Equal("GERMAN", New VelsaRex.Connect().ObsalinGetMacroLanguage())
-        Assert.Equal("GERMAN", New VelsaRex.Outladdin().ObsalinGetMacroLanguage())
+        Assert.Equal({"GERMAN", "GERMAN"}, {connect.ObsalinGetMacroLanguage(), outladdin.ObsalinGetMacroLanguage()})
     End Sub
 End Class

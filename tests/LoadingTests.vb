@@ -34,22 +34,17 @@ Public Class LoadingTests
     Public Sub DebugModeNamesTheLogAtLoadingAndUnloadingClosesIt()
         Dim ini = Path.Combine(Path.GetDirectoryName(GetType(VelsaRex.Connect).Assembly.Location), "language.ini")
         Dim log = Path.Combine(Path.GetTempPath(), "ObsalinAddinJC.log")
-        Dim iniText = File.ReadAllBytes(ini)
-        Dim oldLog = If(File.Exists(log), File.ReadAllBytes(log), Nothing)
-        Try
-            File.Delete(log)
-            File.WriteAllText(ini, "[System]" & vbCrLf & "Debug=1" & vbCrLf)
-            Dim addin As Object
-            Using boxes As New MessageBoxes()
-                addin = Connect(New Outlook.Application())
-                Assert.Contains(log, Assert.Single(boxes.Shown))
-            End Using
-            addin.OnBeginShutdown(New Object() {})
-            addin.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, New Object() {})
-            Assert.EndsWith("Close log file", File.ReadAllText(log).TrimEnd())
-        Finally
-            File.WriteAllBytes(ini, iniText)
-            If oldLog Is Nothing Then File.Delete(log) Else File.WriteAllBytes(log, oldLog)
-        End Try
+        KeepFile(ini)
+        KeepFile(log)
+        File.Delete(log)
+        File.WriteAllText(ini, "[System]" & vbCrLf & "Debug=1" & vbCrLf)
+        Dim addin As Object
+        Using boxes As New MessageBoxes()
+            addin = Connect(New Outlook.Application())
+            Assert.Contains(log, Assert.Single(boxes.Shown))
+        End Using
+        addin.OnBeginShutdown(New Object() {})
+        addin.OnDisconnection(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown, New Object() {})
+        Assert.EndsWith("Close log file", File.ReadAllText(log).TrimEnd())
     End Sub
 End Class
