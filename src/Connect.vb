@@ -54,6 +54,8 @@ Public Class Connect
         ' Runs before any toolbar button exists. Click handlers call into X, so X must be set up
         ' first.
         X.init(application)
+        ' Without an explorer window there is no toolbar for the buttons.
+        If application.ActiveExplorer Is Nothing Then Exit Sub
         ' Lade die Standard Toolbar
         objObsalinBar = application.ActiveExplorer.CommandBars("Standard")
 

@@ -558,10 +558,10 @@ End Sub
                 ' Variable bObjOL = true, falls der Ordner gleich "gesendete Objekte" ist
                 ' und für Amis wird weiterhin unterstützt, falls sie "Sent item" benutzen
                 bObjOl = False
-                ' Item(1) needs a non-empty selection. Only the first item's folder is checked,
-                ' and it is compared by display name with the default Sent Items folder, so the
-                ' result applies to every item in the run.
-                If objNS.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).Name = objMyOl.Item(1).Parent.Name Then bObjOl = True
+                ' Item(1) is read only for a non-empty selection. Only the first item's folder is
+                ' checked, and it is compared by display name with the default Sent Items folder, so
+                ' the result applies to every item in the run.
+                If objMyOl.Count > 0 AndAlso objNS.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderSentMail).Name = objMyOl.Item(1).Parent.Name Then bObjOl = True
 
                 If bDebugMode Then dfile.WriteLine("Get selected items now")
 
@@ -754,9 +754,9 @@ Weiter:
                 ' explorer caption in rrc_param1. rrc_command is again written last.
                 Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_param2", "outlook") 
                 If Mode = 3 Then
-                    Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_param3", "archive") 
-                Else
                     Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_param3", "autosave") 
+                Else
+                    Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_param3", "archive") 
                 End If
 
                 Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_name", "obsalinRegActivateApp") 
@@ -964,14 +964,23 @@ Weiter:
         Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", "")
 
         ' After rrc_return is cleared, the client has to set it back to "waiting" before a new
-        ' command is sent. This poll has no limit and calls no DoEvents.
+        ' command is sent. After 100 rounds of 50 ms, about 5 seconds plus DoEvents time, the user
+        ' is asked whether to keep waiting; No (7) ends the function.
+        counter = 0
         Do
             rrc_return = CType(Microsoft.Win32.registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", ""), string)
 
             If rrc_return = "waiting" Then
                 Exit Do
             Else
+                If counter = 100 Then
+                    wartedialog = (MsgBox(OBSALINGetIniEntry(sIni, sLang, "ELOisBusy2", "The OBSALIN client is busy. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
+                    If wartedialog = 7 Then Exit Function
+                    counter = 0
+                End If
                 System.Threading.Thread.Sleep(50)
+                counter = counter + 1
+                Windows.Forms.Application.DoEvents()
             End If
         Loop
 
@@ -1017,13 +1026,21 @@ Weiter:
             ' Reset registry value
             Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", "")
 
+            counter = 0
             Do
                 rrc_return = CType(Microsoft.Win32.registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", ""), string)
 
                 If rrc_return = "waiting" Then
                     Exit Do
                 Else
+                    If counter = 100 Then
+                        wartedialog = (MsgBox(OBSALINGetIniEntry(sIni, sLang, "ELOisBusy2", "The OBSALIN client is busy. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
+                        If wartedialog = 7 Then Exit Function
+                        counter = 0
+                    End If
                     System.Threading.Thread.Sleep(50)
+                    counter = counter + 1
+                    Windows.Forms.Application.DoEvents()
                 End If
             Loop
         End If

@@ -24,8 +24,9 @@ Namespace Microsoft.Office.Interop.Outlook
             Explorers = New Explorers(New Explorer(mapi.GetDefaultFolder(OlDefaultFolders.olFolderInbox)))
         End Sub
 
+        ''' <summary>Nothing once the explorer is closed.</summary>
         Public Function ActiveExplorer() As Explorer
-            Return Explorers(0)
+            Return Explorers.FirstOrDefault()
         End Function
 
         Public Function GetNamespace(ByVal Type As String) As [NameSpace]
@@ -44,7 +45,11 @@ Namespace Microsoft.Office.Interop.Outlook
         Inherits ObjectModel.ReadOnlyCollection(Of Explorer)
 
         Friend Sub New(ByVal explorer As Explorer)
-            MyBase.New({explorer})
+            MyBase.New(New List(Of Explorer) From {explorer})
+        End Sub
+
+        Friend Sub Remove(ByVal explorer As Explorer)
+            Items.Remove(explorer)
         End Sub
     End Class
 
@@ -79,6 +84,11 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Sub ClearSelection()
             selected.Clear()
             RaiseEvent SelectionChange()
+        End Sub
+
+        ''' <summary>Closes the explorer window: Outlook runs on without one.</summary>
+        Public Sub Close()
+            CurrentFolder.Application.Explorers.Remove(Me)
         End Sub
     End Class
 

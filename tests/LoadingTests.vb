@@ -28,6 +28,11 @@ Public Class LoadingTests
         Dim other As New Outlook.Application()
         Connect(other)
         Assert.Equal({"OBSALIN Archivtransfer", "Configuration"}, Buttons(other).Select(Function(b) b.TooltipText))
+
+        ' Outlook started without an explorer window loads the add-in too.
+        Dim windowless As New Outlook.Application()
+        windowless.ActiveExplorer().Close()
+        Connect(windowless)
     End Sub
 
     <Fact>

@@ -35,13 +35,15 @@ Public Class TransferTests
     Public Sub ArchiveFilesTheSelectedMailsAndPrefixesThemPassingOverThoseWithThePrefix()
         StartClient("0|msg|[A]|")
         Connect(app)
+        Click("Archive")
+        WaitForClient()
         SelectMails(inbox.Add("Offer", "Body of the offer"), inbox.Add("[A] Old", "Filed before"))
         Click("Archive")
         WaitForClient()
 
         Assert.Equal({"Offer" & vbCrLf & "Body of the offer"}, Archived())
         Assert.Equal({"[A] Offer", "[A] Old"}, inbox.Select(Function(m) m.Subject))
-        Assert.Equal("obsalinRegActivateApp", ClientValue("rrc_name"))
+        Assert.Equal({"obsalinRegActivateApp", "archive"}, {ClientValue("rrc_name"), ClientValue("rrc_param3")})
     End Sub
 
     <Fact>
@@ -54,6 +56,7 @@ Public Class TransferTests
 
         Assert.Equal({"Invoice" & vbCrLf & "Please pay"}, Archived())
         Assert.Empty(inbox)
+        Assert.Equal("autosave", ClientValue("rrc_param3"))
     End Sub
 
     <Fact>
@@ -148,20 +151,41 @@ Public Class TransferTests
         Assert.Equal("Offer", mail.Subject)
     End Sub
 
-    <Fact>
-    Public Sub AClientWithoutTheScriptIsReported()
+    ''' <summary>Stands in for a client that answers the add-in's first call and then stops.</summary>
+    Private Shared Function AnswerOnce(ByVal answer As String, ByVal value As String) As Thread
         SetRegistry(ClientKey, "rrc_return", "waiting")
-        SetRegistry(MacrosKey, "Outlook_SaveSentMail", "1")
-        Connect(app)
-        ' A client that lacks the add-in's script answers its call.
         Dim client As New Thread(Sub()
                                      For wait = 1 To 500
                                          If ClientValue("rrc_command") = "CallScript" Then Exit For
                                          Thread.Sleep(20)
                                      Next
-                                     Registry.SetValue(ClientKey, "rrc_return", "error jc.1018 obsalinRegOutlookMacro")
+                                     Registry.SetValue(ClientKey, "rrc_value", value)
+                                     Registry.SetValue(ClientKey, "rrc_return", answer)
                                  End Sub)
         client.Start()
+        Return client
+    End Function
+
+    <Fact>
+    Public Sub AClientThatDoesNotWaitAgainAfterTheConfigurationIsAskedAbout()
+        Connect(app)
+        AnswerOnce("ok", "0|msg||")
+        Dim clicking As New Thread(Sub() Click("Configuration")) With {.IsBackground = True}
+        Dim boxes As New MessageBoxes(Windows.Forms.DialogResult.No)
+        Using boxes
+            clicking.Start()
+            Assert.True(clicking.Join(TimeSpan.FromSeconds(20)), "Configuration waits for the client for ever")
+        End Using
+
+        Assert.Equal({"The OBSALIN client is busy. Do you want to keep waiting?"}, boxes.Shown)
+    End Sub
+
+    <Fact>
+    Public Sub AClientWithoutTheScriptIsReported()
+        SetRegistry(MacrosKey, "Outlook_SaveSentMail", "1")
+        Connect(app)
+        ' A client that lacks the add-in's script answers its call.
+        Dim client = AnswerOnce("error jc.1018 obsalinRegOutlookMacro", "")
         Dim boxes As New MessageBoxes()
         Using boxes
             Click("Configuration")
