@@ -436,6 +436,7 @@ Public Class Connect
         ' Only the first "%s" is replaced. Example: "Saved %s mails" with "3" gives lStartPos 7,
         ' left part "Saved ", right part Right(14 - 8 = 6) = " mails", result "Saved 3 mails".
         lStartPos = InStr(1, sRet, "%s")
+        If lStartPos = 0 Then Return sRet
         OBSALINGetIniEntry1 = ""
         If (lStartPos > 0) Then
             OBSALINGetIniEntry1 = Left$(sRet, lStartPos - 1)

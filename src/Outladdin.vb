@@ -127,6 +127,8 @@ Public Class Outladdin
 
         If bDebugMode Then dfile.WriteLine("Set objNS = Nothing") 
         objNS = Nothing 
+        ' Sent Items stops calling objMailItems_ItemAdd; init hands it on again at the next load.
+        objMailItems = Nothing
 
         If bDebugMode Then dfile.WriteLine("End function UnInitHandler, debug finished") 
 
@@ -278,6 +280,7 @@ End Sub
         pos = InStr(1, temp, "%s")
 
         ' Platzhalter durch Text sParam1 ersetzen
+        If pos = 0 Then Return Replace(temp, "\n", vbNewLine)
         erg = Nothing
         If pos > 0 Then erg = Left(temp, pos - 1)
         erg = erg + sParam1
@@ -908,6 +911,7 @@ Weiter:
             ' "error jc.1018" is matched on its first 13 characters, so any text after the code is
             ' ignored.
             MsgBox(OBSALINGetIniEntry(sIni, sLang, "ScriptNotFound", "The RRC script required for the connection was not found in the Java Client. Transfer canceled."), MsgBoxStyle.Information, "OBSALIN Transfer")
+            Microsoft.Win32.registry.SetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", "")
             Exit Function
         ElseIf rrc_return = "ok" Then
 
