@@ -57,37 +57,14 @@ Namespace Microsoft.Office.Core
 
         ''' <summary>Adds a button at the end of the bar; every control lives only in memory.</summary>
         Public Function Add(Optional ByVal Type As Object = Nothing, Optional ByVal Id As Object = Nothing, Optional ByVal Parameter As Object = Nothing, Optional ByVal Before As Object = Nothing, Optional ByVal Temporary As Object = Nothing) As CommandBarControl
-            Dim control As New CommandBarButton(Me)
+            Dim control As New CommandBarButton()
             Items.Add(control)
             Return control
         End Function
-
-        ''' <summary>Finds a control by its caption; a caption that no control has fails, as in Office.</summary>
-        Default Public Shadows ReadOnly Property Item(ByVal Index As Object) As CommandBarControl
-            Get
-                Dim found As CommandBarControl = Items.FirstOrDefault(Function(c) c.Caption = CStr(Index))
-                If found Is Nothing Then Throw New ArgumentException("No control has the caption " & CStr(Index))
-                Return found
-            End Get
-        End Property
-
-        Friend Sub Remove(ByVal control As CommandBarControl)
-            Items.Remove(control)
-        End Sub
     End Class
 
     Public MustInherit Class CommandBarControl
-        Private ReadOnly owner As CommandBarControls
-
-        Friend Sub New(ByVal owner As CommandBarControls)
-            Me.owner = owner
-        End Sub
-
         Public Property Caption As String = ""
-
-        Public Sub Delete(Optional ByVal Temporary As Object = Nothing)
-            owner.Remove(Me)
-        End Sub
 
         ''' <summary>Does what a click on the control does.</summary>
         Public MustOverride Sub Execute()
@@ -97,10 +74,6 @@ Namespace Microsoft.Office.Core
         Inherits CommandBarControl
 
         Public Event Click(ByVal Ctrl As CommandBarButton, ByRef CancelDefault As Boolean)
-
-        Friend Sub New(ByVal owner As CommandBarControls)
-            MyBase.New(owner)
-        End Sub
 
         Public Property Enabled As Boolean = True
         Public Property TooltipText As String = ""
