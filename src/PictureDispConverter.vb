@@ -7,7 +7,9 @@ Imports System.Drawing
 ''' </summary>
 Friend Class PictureDispConverter
     Public Shared Function ToIPictureDisp(ByVal image As Image) As stdole.IPictureDisp
-        Return New PictureDisp(New Bitmap(image).GetHbitmap())
+        Using copy As New Bitmap(image)
+            Return New PictureDisp(copy.GetHbitmap())
+        End Using
     End Function
 
     Private Class PictureDisp
