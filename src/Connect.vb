@@ -436,10 +436,11 @@ Public Class Connect
         ' Only the first "%s" is replaced. Example: "Saved %s mails" with "3" gives lStartPos 7,
         ' left part "Saved ", right part Right(14 - 8 = 6) = " mails", result "Saved 3 mails".
         lStartPos = InStr(1, sRet, "%s")
-        If lStartPos = 0 Then Return sRet
         OBSALINGetIniEntry1 = ""
         If (lStartPos > 0) Then
             OBSALINGetIniEntry1 = Left$(sRet, lStartPos - 1)
+        Else
+            Return sRet
         End If
         OBSALINGetIniEntry1 = OBSALINGetIniEntry1 + sParam1
         OBSALINGetIniEntry1 = OBSALINGetIniEntry1 + Right$(sRet, Len(sRet) - (lStartPos + 1))

@@ -280,9 +280,8 @@ End Sub
         pos = InStr(1, temp, "%s")
 
         ' Platzhalter durch Text sParam1 ersetzen
-        If pos = 0 Then Return Replace(temp, "\n", vbNewLine)
         erg = Nothing
-        If pos > 0 Then erg = Left(temp, pos - 1)
+        If pos > 0 Then erg = Left(temp, pos - 1) Else Return Replace(temp, "\n", vbNewLine)
         erg = erg + sParam1
         erg = erg + Right(temp, Len(temp) - (pos + 1))
 
