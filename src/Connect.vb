@@ -32,7 +32,7 @@ Public Class Connect
     Private WithEvents objObsalinAutoTransferBtn As Microsoft.Office.Core.CommandBarButton
     Private WithEvents objObsalinConfigBtn As Microsoft.Office.Core.CommandBarButton
     Private objObsalinBar As CommandBar
-    Dim X As New VelsaRex.Outladdin()
+    Dim outlookAddin As New VelsaRex.Outladdin()
 
     Public Sub OnBeginShutdown(ByRef custom As System.Array) Implements IDTExtensibility2.OnBeginShutdown
     End Sub
@@ -45,15 +45,15 @@ Public Class Connect
 
     Public Sub OnDisconnection(ByVal RemoveMode As Extensibility.ext_DisconnectMode, ByRef custom As System.Array) Implements IDTExtensibility2.OnDisconnection
         ' Passes the application object that was stored at connection time.
-        X.uninit(applicationObject)
+        outlookAddin.uninit(applicationObject)
     End Sub
 
     Public Sub OnConnection(ByVal application As Object, ByVal connectMode As Extensibility.ext_ConnectMode, ByVal addInInst As Object, ByRef custom As System.Array) Implements IDTExtensibility2.OnConnection
         applicationObject = application
         addInInstance = addInInst
-        ' Runs before any toolbar button exists. Click handlers call into X, so X must be set up
-        ' first.
-        X.init(application)
+        ' Runs before any toolbar button exists. Click handlers call into outlookAddin, so it must be
+        ' set up first.
+        outlookAddin.init(application)
         ' Without an explorer window there is no toolbar for the buttons.
         If application.ActiveExplorer Is Nothing Then Exit Sub
         ' Lade die Standard Toolbar
@@ -163,13 +163,13 @@ Public Class Connect
         GetLabelConfigBtn = Ret.ToString
     End Function
     Private Sub objObsalinArchiveBtn_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles objObsalinArchiveBtn.Click
-        X.objCBButton_Click(True)
+        outlookAddin.objCBButton_Click(True)
     End Sub
     Private Sub objObsalinConfigBtn_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles objObsalinConfigBtn.Click
-        X.objConfigButton_Click(True)
+        outlookAddin.objConfigButton_Click(True)
     End Sub
     Private Sub objObsalinAutoTransferBtn_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles objObsalinAutoTransferBtn.Click
-        X.objAutoSaveButton_Click(True)
+        outlookAddin.objAutoSaveButton_Click(True)
     End Sub
 
 #Region "IRibbonExtensibility-Member"
@@ -331,19 +331,19 @@ Public Class Connect
     End Function
 
     Sub ShowConfigDlg(ByVal Control As Microsoft.Office.Core.IRibbonControl)
-        X.objConfigButton_Click(True)
+        outlookAddin.objConfigButton_Click(True)
     End Sub
     Sub AutoTransfer(ByVal Control As Microsoft.Office.Core.IRibbonControl)
-        X.objAutoSaveButton_Click(True)
+        outlookAddin.objAutoSaveButton_Click(True)
     End Sub
     Sub StartPostboxTransfer(ByVal Control As Microsoft.Office.Core.IRibbonControl)
-        X.objPostboxButton_Click(True)
+        outlookAddin.objPostboxButton_Click(True)
     End Sub
     Sub ArchivTransfer(ByVal Control As Microsoft.Office.Core.IRibbonControl)
-        X.objCBButton_Click(True)
+        outlookAddin.objCBButton_Click(True)
     End Sub
     Sub StartSearch(ByVal Control As Microsoft.Office.Core.IRibbonControl)
-        X.objSearchButton_Click(True)
+        outlookAddin.objSearchButton_Click(True)
     End Sub
 
 
