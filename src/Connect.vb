@@ -82,9 +82,9 @@ Public Class Connect
                 ' Starts a new group on the toolbar. Only the first of the three buttons sets it,
                 ' so the three stay together.
                 .BeginGroup = True
-                .Picture = PictureDispConverter.ToIPictureDisp(CType(ArchiveBtnPicture, System.Drawing.Image))
+                .Picture = PictureDispConverter.ToIPictureDisp(ArchiveBtnPicture)
                 ' The mask picture sets which pixels of the button image are transparent.
-                .Mask = PictureDispConverter.ToIPictureDisp(CType(ArchiveMaskBtnPicture, System.Drawing.Image))
+                .Mask = PictureDispConverter.ToIPictureDisp(ArchiveMaskBtnPicture)
             End With
 
         End If
@@ -101,8 +101,8 @@ Public Class Connect
                 .TooltipText = GetLabelAutoTransferBtn()
                 .FaceId = 1
                 .Style = MsoButtonStyle.msoButtonIconAndCaption
-                .Picture = PictureDispConverter.ToIPictureDisp(CType(AutoArchiveBtnPicture, System.Drawing.Image))
-                .Mask = PictureDispConverter.ToIPictureDisp(CType(AutoArchiveMaskBtnPicture, System.Drawing.Image))
+                .Picture = PictureDispConverter.ToIPictureDisp(AutoArchiveBtnPicture)
+                .Mask = PictureDispConverter.ToIPictureDisp(AutoArchiveMaskBtnPicture)
             End With
         End If
         ' Lade Visible Registry
@@ -119,8 +119,8 @@ Public Class Connect
                 .TooltipText = GetLabelConfigBtn()
                 .FaceId = 1
                 .Style = MsoButtonStyle.msoButtonIconAndCaption
-                .Picture = PictureDispConverter.ToIPictureDisp(CType(ConfigBtnPicture, System.Drawing.Image))
-                .Mask = PictureDispConverter.ToIPictureDisp(CType(ConfigMaskBtnPicture, System.Drawing.Image))
+                .Picture = PictureDispConverter.ToIPictureDisp(ConfigBtnPicture)
+                .Mask = PictureDispConverter.ToIPictureDisp(ConfigMaskBtnPicture)
             End With
         End If
 
@@ -312,20 +312,20 @@ Public Class Connect
         Select Case Control.Id
             Case "ButtonPostbox"
                 Dim PostboxBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinMailbox.png"))
-                Return PictureDispConverter.ToIPictureDisp(CType(PostboxBtnPicture, System.Drawing.Image))
+                Return PictureDispConverter.ToIPictureDisp(PostboxBtnPicture)
             Case "ButtonSearch"
                 Dim SearchBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinSearch.png"))
-                Return PictureDispConverter.ToIPictureDisp(CType(SearchBtnPicture, System.Drawing.Image))
+                Return PictureDispConverter.ToIPictureDisp(SearchBtnPicture)
             Case "ButtonCfg"
                 Dim ConfigBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinConfig.png"))
-                Return PictureDispConverter.ToIPictureDisp(CType(ConfigBtnPicture, System.Drawing.Image))
+                Return PictureDispConverter.ToIPictureDisp(ConfigBtnPicture)
             Case "ButtonTransfer"
                 Dim ArchiveBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinArchive.png"))
-                Return PictureDispConverter.ToIPictureDisp(CType(ArchiveBtnPicture, System.Drawing.Image))
+                Return PictureDispConverter.ToIPictureDisp(ArchiveBtnPicture)
             ' Handles ButtonAutoTransfer and any id that is not listed above.
             Case Else
                 Dim AutoArchiveBtnPicture As New Bitmap(IO.Path.Combine(IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "ObsalinAutoArchive.png"))
-                Return PictureDispConverter.ToIPictureDisp(CType(AutoArchiveBtnPicture, System.Drawing.Image))
+                Return PictureDispConverter.ToIPictureDisp(AutoArchiveBtnPicture)
         End Select
 
     End Function
