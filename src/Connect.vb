@@ -2,7 +2,6 @@ Imports Extensibility
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office
 Imports IRibbonControl = Microsoft.Office.Core.IRibbonControl
-Imports CustomTaskPane = Microsoft.Office.Core.CommandBarButton
 Imports Microsoft.Office.Core
 Imports System.Windows.Forms
 Imports System.Drawing
