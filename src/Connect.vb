@@ -132,34 +132,26 @@ Public Class Connect
     Function GetLabelArchiveBtn() As String
         Dim Language As String
         Dim LibName As String
-        Dim Ret As Object
 
         Language = ObsalinGetMacroLanguageJC()
         LibName = IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\language.ini"
-        Ret = OBSALINGetIniEntry(LibName, Language, "ArchiveTransfer", "Archive")
-        GetLabelArchiveBtn = Ret.ToString
+        GetLabelArchiveBtn = OBSALINGetIniEntry(LibName, Language, "ArchiveTransfer", "Archive")
     End Function
     Function GetLabelAutoTransferBtn() As String
         Dim Language As String
         Dim LibName As String
-        Dim Ret As Object
 
         Language = ObsalinGetMacroLanguageJC()
         LibName = IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\language.ini"
-        Ret = OBSALINGetIniEntry(LibName, Language, "AutomaticTransfer", "Auto Transfer")
-
-        GetLabelAutoTransferBtn = Ret.ToString
+        GetLabelAutoTransferBtn = OBSALINGetIniEntry(LibName, Language, "AutomaticTransfer", "Auto Transfer")
     End Function
     Function GetLabelConfigBtn() As String
         Dim Language As String
         Dim LibName As String
-        Dim Ret As Object
 
         Language = ObsalinGetMacroLanguageJC()
         LibName = IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\language.ini"
-        Ret = OBSALINGetIniEntry(LibName, Language, "OL_ObsalinConfig", "Configuration")
-
-        GetLabelConfigBtn = Ret.ToString
+        GetLabelConfigBtn = OBSALINGetIniEntry(LibName, Language, "OL_ObsalinConfig", "Configuration")
     End Function
     Private Sub objObsalinArchiveBtn_Click(ByVal Ctrl As Microsoft.Office.Core.CommandBarButton, ByRef CancelDefault As Boolean) Handles objObsalinArchiveBtn.Click
         outlookAddin.objCBButton_Click(True)
@@ -190,7 +182,7 @@ Public Class Connect
     ''' this class. A renamed method leaves its control without a label, image or action.
     ''' </summary>
     Function GetRibbonXML() As String
-        Dim ret As String = "<customUI xmlns=""http://schemas.microsoft.com/office/2006/01/customui"">" & _
+        Return "<customUI xmlns=""http://schemas.microsoft.com/office/2006/01/customui"">" & _
                             "<ribbon>" & _
                             "<tabs>" & _
                             "<tab id=""CustomTab"" label=""OBSALIN"">" & _
@@ -205,7 +197,6 @@ Public Class Connect
                             "</tabs>" & _
                             "</ribbon>" & _
                             "</customUI>"
-        Return ret
     End Function
 
     ''' <summary>
@@ -278,7 +269,6 @@ Public Class Connect
     Function GetLabel(ByVal Control As Microsoft.Office.Core.IRibbonControl) As String
 
         Dim Language As String
-        Dim Ret1 As String
         Dim LibName As String
 
         LibName = IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) & "\language.ini"
@@ -287,23 +277,17 @@ Public Class Connect
         GetLabel = ""
         Select Case Control.Id
             Case "ButtonCfg"
-                Ret1 = OBSALINGetIniEntry(LibName, Language, "OL_ObsalinConfig", "Configuration")
-                GetLabel = Ret1.ToString
+                GetLabel = OBSALINGetIniEntry(LibName, Language, "OL_ObsalinConfig", "Configuration")
             Case "ButtonPostbox"
-                Ret1 = OBSALINGetIniEntry(LibName, Language, "PostboxTransfer", "Mailbox")
-                GetLabel = Ret1.ToString
+                GetLabel = OBSALINGetIniEntry(LibName, Language, "PostboxTransfer", "Mailbox")
             Case "ButtonSearch"
-                Ret1 = OBSALINGetIniEntry(LibName, Language, "SearchTitle", "Search")
-                GetLabel = Ret1.ToString
+                GetLabel = OBSALINGetIniEntry(LibName, Language, "SearchTitle", "Search")
             Case "ButtonTransfer"
-                Ret1 = OBSALINGetIniEntry(LibName, Language, "ArchiveTransfer", "Archive")
-                GetLabel = Ret1.ToString
+                GetLabel = OBSALINGetIniEntry(LibName, Language, "ArchiveTransfer", "Archive")
             Case "ButtonAutoTransfer"
-                Ret1 = OBSALINGetIniEntry(LibName, Language, "AutomaticTransfer", "Auto Transfer")
-                GetLabel = Ret1.ToString
+                GetLabel = OBSALINGetIniEntry(LibName, Language, "AutomaticTransfer", "Auto Transfer")
             Case "ObsalinGroup"
-                Ret1 = OBSALINGetIniEntry(LibName, Language, "ObsalinConnection", "OBSALIN Connector")
-                GetLabel = Ret1.ToString
+                GetLabel = OBSALINGetIniEntry(LibName, Language, "ObsalinConnection", "OBSALIN Connector")
         End Select
 
     End Function
