@@ -436,12 +436,12 @@ Public Class Connect
         ' "NoRegistryEntry" is a sentinel that callers compare against. An existing empty value
         ' comes back as "", not as the sentinel.
         ObsalinReadRegistry = "NoRegistryEntry"
-        ' &H80000001 and &H80000002 are the Win32 handle values for HKEY_CURRENT_USER and
-        ' HKEY_LOCAL_MACHINE. Any other key yields the sentinel.
-        If key = &H80000001 Then
+        ' key is the hive, RegistryHive.CurrentUser or RegistryHive.LocalMachine (the Win32 handle
+        ' values &H80000001 and &H80000002). Any other key yields the sentinel.
+        If key = RegistryHive.CurrentUser Then
             regPath = "HKEY_CURRENT_USER\" + SubKey
             buffer = Registry.GetValue(regPath, RegString, Nothing)
-        ElseIf key = &H80000002 Then
+        ElseIf key = RegistryHive.LocalMachine Then
             regPath = "HKEY_LOCAL_MACHINE\" + SubKey
             buffer = Registry.GetValue(regPath, RegString, Nothing)
         End If
@@ -457,11 +457,11 @@ Public Class Connect
         Dim Language As String
         ' Lookup order is per-user first, then machine-wide, then the 32-bit machine view. The
         ' first value found wins.
-        Language = ObsalinReadRegistry(&H80000001, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+        Language = ObsalinReadRegistry(RegistryHive.CurrentUser, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
         If Language = "NoRegistryEntry" Then
-            Language = ObsalinReadRegistry(&H80000002, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+            Language = ObsalinReadRegistry(RegistryHive.LocalMachine, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
             If Language = "NoRegistryEntry" Then
-                Language = ObsalinReadRegistry(&H80000002, "Software\Wow6432Node\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+                Language = ObsalinReadRegistry(RegistryHive.LocalMachine, "Software\Wow6432Node\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
             End If
         End If
         ' Turns the two-letter client code into the language.ini section name. A missing entry

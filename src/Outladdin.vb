@@ -377,8 +377,8 @@ End Sub
 
     ''' <summary>
     ''' Returns the string value of RegString under SubKey in HKCU or HKLM; no other hive is read.
-    ''' -2147483647 is &amp;H80000001 and -2147483646 is &amp;H80000002 read as signed 32-bit
-    ''' values. A missing key or value gives "NoRegistryEntry", which callers test for.
+    ''' key is the hive, RegistryHive.CurrentUser or RegistryHive.LocalMachine. A missing key or
+    ''' value gives "NoRegistryEntry", which callers test for.
     ''' </summary>
     Function ObsalinReadRegistry(ByVal key As Long, ByVal SubKey As String, ByVal RegString As String) As String
         Dim STmp As String
@@ -386,10 +386,10 @@ End Sub
 
         ObsalinReadRegistry = "NoRegistryEntry"
 
-        If key = -2147483647 Then           'HKEY_CURRENT_USER
+        If key = Microsoft.Win32.RegistryHive.CurrentUser Then
             STmp = "HKEY_CURRENT_USER\" + SubKey
             value = Microsoft.Win32.registry.GetValue(STmp, RegString, Nothing)
-        ElseIf key = -2147483646 Then       'HKEY_LOCAL_MACHINE
+        ElseIf key = Microsoft.Win32.RegistryHive.LocalMachine Then
             STmp = "HKEY_LOCAL_MACHINE\" + SubKey
             value = Microsoft.Win32.registry.GetValue(STmp, RegString, Nothing)
         End If
@@ -412,13 +412,13 @@ End Sub
         Dim treffer As String
         Dim strgreturn As String
 
-        treffer = ObsalinReadRegistry(-2147483647, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+        treffer = ObsalinReadRegistry(Microsoft.Win32.RegistryHive.CurrentUser, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
 
         If treffer = "NoRegistryEntry" Then
-            treffer = ObsalinReadRegistry(-2147483646, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+            treffer = ObsalinReadRegistry(Microsoft.Win32.RegistryHive.LocalMachine, "Software\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
 
             If treffer = "NoRegistryEntry" Then
-                treffer = ObsalinReadRegistry(-2147483646, "Software\Wow6432Node\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
+                treffer = ObsalinReadRegistry(Microsoft.Win32.RegistryHive.LocalMachine, "Software\Wow6432Node\JavaSoft\Prefs\OBSALIN Digital Office\eloenterprise", "language")
             End If
         End If
 
