@@ -685,13 +685,13 @@ End Sub
                                 ' Erneut auf OBSALIN-Client warten (=auf waiting stehen)
                                 If counter1 = 600 Then
                                     wartedialog = (MsgBox(OBSALINGetIniEntry(sIni, sLange, "WaitForMail", "E-mail filing has not finished. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
-                                    ' 7 is the MsgBox result for No. rrc_return is read once more
+                                    ' On No, rrc_return is read once more
                                     ' because the client may have finished while the dialog was
                                     ' open. Only if it still has not finished is it forced back to
                                     ' "waiting", and the transfer stops without filing the
                                     ' remaining items. Otherwise counter1 is reset and the next
                                     ' round reads the final result.
-                                    If wartedialog = 7 Then
+                                    If wartedialog = vbNo Then
 
                                         ' Client setzen auf startklar für neue Mail
                                         rrc_return = CType(Microsoft.Win32.registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", ""), string)
@@ -781,7 +781,7 @@ Weiter:
                         If counter2 = 600 Then
                             wartedialog2 = (MsgBox(OBSALINGetIniEntry(sIni, sLange, "WaitForMail", "E-mail filing has not finished. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
                             ' No returns at once and leaves rrc_return as the client wrote it.
-                            If wartedialog2 = 7 Then
+                            If wartedialog2 = vbNo Then
                                 Exit Function 
                             Else
                                 counter2 = 0
@@ -968,7 +968,7 @@ Weiter:
 
         ' After rrc_return is cleared, the client has to set it back to "waiting" before a new
         ' command is sent. After 100 rounds of 50 ms, about 5 seconds plus DoEvents time, the user
-        ' is asked whether to keep waiting; No (7) ends the function.
+        ' is asked whether to keep waiting; No ends the function.
         counter = 0
         Do
             rrc_return = CType(Microsoft.Win32.registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", ""), string)
@@ -978,7 +978,7 @@ Weiter:
             Else
                 If counter = 100 Then
                     wartedialog = (MsgBox(OBSALINGetIniEntry(sIni, sLang, "ELOisBusy2", "The OBSALIN client is busy. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
-                    If wartedialog = 7 Then Exit Function
+                    If wartedialog = vbNo Then Exit Function
                     counter = 0
                 End If
                 System.Threading.Thread.Sleep(50)
@@ -1010,8 +1010,8 @@ Weiter:
                 If rrc_return <> "ok" And Not Left(rrc_return, 5) = "error" Then
                     If counter = 600 Then
                         wartedialog = (MsgBox(OBSALINGetIniEntry(sIni, sLang, "WaitForMail", "E-mail filing has not finished. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
-                        ' No (7) ends the function with rrc_return not reset.
-                        If wartedialog = 7 Then 
+                        ' No ends the function with rrc_return not reset.
+                        If wartedialog = vbNo Then 
                             Exit Function
                         Else
                             counter = 0
@@ -1038,7 +1038,7 @@ Weiter:
                 Else
                     If counter = 100 Then
                         wartedialog = (MsgBox(OBSALINGetIniEntry(sIni, sLang, "ELOisBusy2", "The OBSALIN client is busy. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
-                        If wartedialog = 7 Then Exit Function
+                        If wartedialog = vbNo Then Exit Function
                         counter = 0
                     End If
                     System.Threading.Thread.Sleep(50)
@@ -1103,7 +1103,7 @@ Weiter:
                 Counter = 100
 
                 ' Counter starts at 100 so the question comes up at once. After that it comes up
-                ' every 100 rounds of 50 ms, about 5 seconds plus DoEvents time. No (7) leaves
+                ' every 100 rounds of 50 ms, about 5 seconds plus DoEvents time. No leaves
                 ' without filing the mail.
                 Do
                     rrc_return = CType(Microsoft.Win32.registry.GetValue("HKEY_CURRENT_USER\Software\JavaSoft\Prefs\obsalin digital office\eloenterprise", "rrc_return", ""), string)
@@ -1113,7 +1113,7 @@ Weiter:
                     Else
                         If Counter = 100 Then
                             MsgReturnValue = (MsgBox(OBSALINGetIniEntry(sIni, sLange, "ClientStillNotStarted", "OBSALIN client has still not started. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
-                            If MsgReturnValue = 7 Then
+                            If MsgReturnValue = vbNo Then
                                 ' Bei NEIN aus der Funktion aussteigen
                                 Exit Sub
                             Else
@@ -1135,7 +1135,7 @@ Weiter:
             ' Only work wenn the Java Client is running
             Counter = 100
 
-            ' Here Yes keeps waiting, No (7) leaves the wait and files anyway, and Cancel (2)
+            ' Here Yes keeps waiting, No leaves the wait and files anyway, and Cancel
             ' drops the mail. Counter again starts at 100 for an immediate first prompt. This loop
             ' does not call DoEvents.
             Do
@@ -1146,8 +1146,8 @@ Weiter:
                 Else
                     If Counter = 100 Then
                         MsgReturnValue = (MsgBox(OBSALINGetIniEntry(sIni, sLange, "ELOisBusy2", "The OBSALIN client is busy. Do you want to keep waiting?"), vbYesNoCancel, "OBSALIN Transfer"))
-                        If MsgReturnValue = 2 Then Exit Sub
-                        If MsgReturnValue = 7 Then Exit Do
+                        If MsgReturnValue = vbCancel Then Exit Sub
+                        If MsgReturnValue = vbNo Then Exit Do
                         Counter = 0
                     End If
                     System.Threading.Thread.Sleep(50)
@@ -1219,9 +1219,9 @@ Weiter:
                     If rrc_return <> "ok" And Not Left(rrc_return, 5) = "error" Then
                         If Counter = 600 Then
                             MsgReturnValue = (MsgBox(OBSALINGetIniEntry(sIni, sLange, "WaitForMail", "E-mail filing has not finished. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
-                            ' No (7) leaves with rrc_return as the client wrote it and no
+                            ' No leaves with rrc_return as the client wrote it and no
                             ' activation command sent.
-                            If MsgReturnValue = 7 Then
+                            If MsgReturnValue = vbNo Then
                                 Exit Sub 
                             Else
                                 Counter = 0
@@ -1284,7 +1284,7 @@ Weiter:
                 If rrc_return <> "ok" And Not Left(rrc_return, 5) = "error" Then
                     If Counter = 600 Then
                         MsgReturnValue = (MsgBox(OBSALINGetIniEntry(sIni, sLange, "WaitForMail", "E-mail filing has not finished. Do you want to keep waiting?"), vbYesNo, "OBSALIN Transfer"))
-                        If MsgReturnValue = 7 Then Exit Sub 
+                        If MsgReturnValue = vbNo Then Exit Sub 
                         Counter = 0
                     End If
 
