@@ -814,7 +814,7 @@ Weiter:
     ''' </summary>
     Function ReadConfig(ByVal isVisible As Boolean) As Integer
 
-        Dim selektion, Buffer As String
+        Dim sFlag, Buffer As String
         Dim i, wartedialog As Integer 
         Dim StartPos1, StartPos2 As Integer
         Dim counter As Integer 
@@ -918,14 +918,14 @@ Weiter:
             ' separators, and the prefix is taken only up to the third one. For example,
             ' "72|msg|[A]|" gives flag "72", format "msg" and prefix "[A]".
             StartPos1 = InStr(rrc_value, "|")
-            selektion = Left(rrc_value, StartPos1 - 1)
+            sFlag = Left(rrc_value, StartPos1 - 1)
             StartPos2 = InStr(StartPos1 + 1, rrc_value, "|")
             sCfg_Format = Mid(rrc_value, StartPos1 + 1, StartPos2 - StartPos1 - 1)
             StartPos1 = InStr(StartPos2 + 1, rrc_value, "|")
             sCfg_Prefix = Mid(rrc_value, StartPos2 + 1, StartPos1 - StartPos2 - 1)
 
             ' Auswerten Config und Variablen setzen
-            Cfg_Flag = CInt(selektion)
+            Cfg_Flag = CInt(sFlag)
 
             Cfg_OutlDelete = False    
             Cfg_OutlAutoSave = False 
@@ -950,7 +950,7 @@ Weiter:
 
             'New Stuff für das Debugging
             DEBUGSTR = "Übertragung abgeschlossen, Returnwert = " & rrc_value & vbCrLf & vbCrLf & _
-                "Flag = " & selektion & vbCrLf & _
+                "Flag = " & sFlag & vbCrLf & _
                 "Format = " & sCfg_Format & vbCrLf & _
                 "Prefix = " & sCfg_Prefix & vbCrLf & _
                 "Delete = " & Cfg_OutlDelete & vbCrLf & _
